@@ -54,7 +54,7 @@ Implements IDisposable
     Public Function CryApp_Destroy() As Boolean
 
         If Not (m_Application Is Nothing) Then
-            Dim LRet As Integer = System.Runtime.InteropServices.Marshal.ReleaseComObject(m_Application)
+            Dim LRet As Integer = ReleaseComObject(m_Application)
             m_Application = Nothing
         End If
 
@@ -319,7 +319,7 @@ ErrorHandler:
                 oConnProps.Add("Server Type", "OLEDB")
                 oConnProps.Add("DataBase", mBaseName)
                 ' The properties object is released at once so no COM reference survives the loop.
-                Runtime.InteropServices.Marshal.ReleaseComObject(oConnProps)
+                ReleaseComObject(oConnProps)
                 oConnProps = Nothing
             End If
 
@@ -355,7 +355,7 @@ ErrorHandler:
                             oConnProps.Add("Server Name", mServerName)
                             oConnProps.Add("Server Type", "OLEDB")
                             oConnProps.Add("DataBase", mBaseName)
-                            Runtime.InteropServices.Marshal.ReleaseComObject(oConnProps)
+                            ReleaseComObject(oConnProps)
                             oConnProps = Nothing
                         End If
 

@@ -59,6 +59,16 @@ Module CryGlobals
 
     End Function
 
+    ''' <summary>
+    ''' Releases a COM object. Any other object, such as an engine that is not COM on this
+    ''' platform, is left to the garbage collector.
+    ''' </summary>
+    Public Function ReleaseComObject(ByVal o As Object) As Integer
+        If Runtime.InteropServices.Marshal.IsComObject(o) Then
+            ReleaseComObject = Runtime.InteropServices.Marshal.ReleaseComObject(o)
+        End If
+    End Function
+
     Public Sub WriteLog(ByRef Text As String)
         If me_Log Then Exit Sub
         On Error GoTo ErrorHandler

@@ -292,9 +292,10 @@ ErrCrySetParams:
         End If
         ' The ADO driver check is repeated here for callers that have not logged on.
         If mReport.Database.Tables(1).DllName <> "crdb_ado.dll" Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+            ReleaseComObject(mReport)
             mReport = Nothing
             mBadDLL = True
+            Exit Function
         Else
             mBadDLL = False
         End If
@@ -539,28 +540,28 @@ CryPrintReport_Hell:
         mParamsSet = False
         CloseReport = True
         If Not mSection Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mSection)
+            ReleaseComObject(mSection)
             mSection = Nothing
         End If
         If Not mPictureSection Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mPictureSection)
+            ReleaseComObject(mPictureSection)
             mPictureSection = Nothing
         End If
         If Not mOlePictureObject Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mOlePictureObject)
+            ReleaseComObject(mOlePictureObject)
             mOlePictureObject = Nothing
         End If
         If Not mOleObj Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mOleObj)
+            ReleaseComObject(mOleObj)
             mOleObj = Nothing
         End If
 
         If Not mBlobPictureSection Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mBlobPictureSection)
+            ReleaseComObject(mBlobPictureSection)
             mBlobPictureSection = Nothing
         End If
         If Not mBlobPictureObject Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mBlobPictureObject)
+            ReleaseComObject(mBlobPictureObject)
             mBlobPictureObject = Nothing
         End If
 
@@ -657,7 +658,7 @@ SaveReportErr:
         mNeedReloadLogonData = True
 
         If Not mTReport Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mTReport)
+            ReleaseComObject(mTReport)
             mTReport = Nothing
         End If
 
@@ -686,7 +687,7 @@ ErrCrySetSelection:
         OriginalSel = mReportSelection
 
         If Not mTReport Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(mTReport)
+            ReleaseComObject(mTReport)
             mTReport = Nothing
         End If
 
@@ -736,7 +737,7 @@ ErrCrySetSelection:
             ' Only reports whose first table uses crdb_ado.dll are accepted. Any other report is
             ' released and mBadDLL is set, so callers raise the OLE DB error instead of printing.
             If mReport.Database.Tables(1).DllName <> "crdb_ado.dll" Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+                ReleaseComObject(mReport)
                 mReport = Nothing
                 mBadDLL = True
                 GoTo LogonErr
@@ -779,14 +780,14 @@ ErrCrySetSelection:
         ' previous section reference is released before it is replaced.
         If Not mOleObj Is Nothing Then
             If Not mSection Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mSection)
+                ReleaseComObject(mSection)
                 mSection = Nothing
             End If
             mSection = mOleObj.Parent
         End If
         If Not mOlePictureObject Is Nothing Then
             If Not mPictureSection Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mPictureSection)
+                ReleaseComObject(mPictureSection)
                 mPictureSection = Nothing
             End If
             mPictureSection = mOlePictureObject.Parent
@@ -794,7 +795,7 @@ ErrCrySetSelection:
 
         If Not mBlobPictureObject Is Nothing Then
             If Not mBlobPictureSection Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mBlobPictureSection)
+                ReleaseComObject(mBlobPictureSection)
                 mBlobPictureSection = Nothing
             End If
 
@@ -839,9 +840,10 @@ SetSelectionProcess:
 LogonErr:
         mNeedReloadLogonData = False
         LogonActive = False
-        ' On failure UnloadRequest is set, and print and export then skip output.
+        ' On failure UnloadRequest is set, and print and export then skip output. A failure that
+        ' carries no error (a refused report, a failed engine logon) returns False.
         UnloadRequest = True
-        Err.Raise(Err.Number, Err.Source, Err.Description)
+        If Err.Number <> 0 Then Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 
     Private Sub SetSQLSelection()
@@ -1601,7 +1603,7 @@ ErrCrySetTopNGrouping:
 
 
             If Not mReport Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+                ReleaseComObject(mReport)
                 mReport = Nothing
             End If
 
@@ -1659,7 +1661,7 @@ ErrCrySetTopNGrouping:
                     mReport.ExportOptions.DestinationType = CRAXDRT.CRExportDestinationType.crEDTEMailMAPI
                     CType(mReport, CRAXDRT.IReport).Export(False)
                     If ForceRealod Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+                        ReleaseComObject(mReport)
                         mReport = Nothing
                         On Error Resume Next
                         mNeedReloadLogonData = True
@@ -1691,7 +1693,7 @@ NoDataExit:
         'v13.4.0.3
         If ForceRealod Then
             If Not mReport Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+                ReleaseComObject(mReport)
                 mReport = Nothing
             End If
             mNeedReloadLogonData = True
@@ -1712,7 +1714,7 @@ SendReportErr:
         'v13.4.0.3
         If ForceRealod Then
             If Not mReport Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mReport)
+                ReleaseComObject(mReport)
                 mReport = Nothing
 
             End If
