@@ -517,18 +517,20 @@ ErrCryPrintReport:
 CryPrintReport_Hell:
         Dim errnum As Integer = Err.Number
         Dim errdesc As String = Err.Description
+        Dim errsource As String = Err.Source
+        ' WriteLog clears Err, so the saved number, source and description are raised below.
         CryGlobals.WriteLog("CryReport.PrintReport_Hell")
-        If Err.Number = -2147220838 Then
-            Err.Raise(-2147220838, Err.Source, Err.Description)
+        If errnum = -2147220838 Then
+            Err.Raise(-2147220838, errsource, errdesc)
         ElseIf errnum = -2147189166 Or errnum = -2147189180 Then
             ' -2147189166 is reported as -2147189165 unless the description contains 0x80004005.
             If errnum = -2147189166 And Not errdesc Like "*0x80004005*" Then
                 errnum = -2147189165
             End If
 
-            Err.Raise(errnum, Err.Source, errdesc)
+            Err.Raise(errnum, errsource, errdesc)
         Else
-            Err.Raise(Err.Number, Err.Source, Err.Description)
+            Err.Raise(errnum, errsource, errdesc)
         End If
     End Function
 
@@ -1475,7 +1477,7 @@ ErrCrySetTopNGrouping:
             CheckIntegrity = True
         ElseIf vSel(0) = CSAF1 Then
             For i = 1 To UBound(vSel)
-                If vSel(i) = CSAF2 And vSel(i + 1) = CSEL Then
+                If vSel(i) = CSAF2 AndAlso vSel(i + 1) = CSEL Then
                     bFound = True
                     Exit For
                 End If

@@ -172,14 +172,12 @@ Namespace CRAXDRT
             If rows.Count = 0 Then RaiseEvent NoData(False)
         End Sub
 
+        ''' <summary>A parameter's current value, Nothing while it has none.</summary>
         Private Function ParameterValue(ByVal Name As String) As Object
             For Each p As ParameterFieldDefinition In ParameterFields
-                If p.ParameterFieldName = Name Then
-                    If p.CurrentValue Is Nothing Then Exit For
-                    Return p.CurrentValue
-                End If
+                If p.ParameterFieldName = Name Then Return p.CurrentValue
             Next
-            Err.Raise(ERR_FAILED_TO_RETRIEVE_DATA, Source, "Missing parameter values: " & Name)
+            Err.Raise(ERR_FAILED_TO_RETRIEVE_DATA, Source, "The parameter is not known: " & Name)
         End Function
 
         ''' <summary>The value of "{table.field}" or "{?parameter}" for a record.</summary>
@@ -359,8 +357,12 @@ Namespace CRAXDRT
                 d.PrinterSettings.DefaultPageSettings.Landscape = (PaperOrientation = CRPaperOrientation.crLandscape)
                 If d.ShowDialog() = DialogResult.OK Then
                     PrinterName = d.PrinterSettings.PrinterName
-                    PaperOrientation = If(d.PrinterSettings.DefaultPageSettings.Landscape, CRPaperOrientation.crLandscape, CRPaperOrientation.crPortrait)
-                    PaperSize = d.PrinterSettings.DefaultPageSettings.PaperSize.RawKind
+                    Try
+                        PaperOrientation = If(d.PrinterSettings.DefaultPageSettings.Landscape, CRPaperOrientation.crLandscape, CRPaperOrientation.crPortrait)
+                        PaperSize = d.PrinterSettings.DefaultPageSettings.PaperSize.RawKind
+                    Catch ex As Drawing.Printing.InvalidPrinterException
+                        ' With no printer installed there are no page settings: the report keeps its paper.
+                    End Try
                 End If
             End Using
         End Sub
