@@ -1,5 +1,5 @@
 ' The example host: drives the library as a host application does. One run logs on, opens REPORT and
-' runs one verb, or several joined by "then". See examples/README.md for the command lines.
+' runs one verb, or several joined by "then". See README.md for the command lines.
 '   Example.exe [options] REPORT VERB [ARGS] [then VERB [ARGS]]...
 ' Options:
 '   --logon TYPE SERVER DATABASE USER PASSWORD  TYPE mssql|jet|jet40|none (default: mssql localhost safdemo saf safpass)

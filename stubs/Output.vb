@@ -29,8 +29,8 @@ Namespace CRAXDRT
             Public Function Text() As String
                 Dim sb As New System.Text.StringBuilder
                 For Each line In Items.GroupBy(Function(i) i.Top).OrderBy(Function(g) g.Key)
-                    sb.Append(String.Join("  ", From i In line Order By i.Left
-                                                Select If(i.Text, "[picture " & i.Width & "x" & i.Height & " at " & i.Left & "," & i.Top & "]"))).Append(vbCrLf)
+                    sb.AppendLine(String.Join("  ", From i In line Order By i.Left
+                                                    Select If(i.Text, "[picture " & i.Width & "x" & i.Height & " at " & i.Left & "," & i.Top & "]")))
                 Next
                 Return sb.ToString()
             End Function

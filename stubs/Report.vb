@@ -371,7 +371,7 @@ Namespace CRAXDRT
         Friend Function DetailLines() As List(Of String)
             Dim result As New List(Of String)
             For Each p In FormatPages()
-                result.AddRange(p.Text().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
+                result.AddRange(p.Text().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries))
             Next
             Return result
         End Function
