@@ -104,8 +104,14 @@ Namespace CRAXDRT
             End Get
         End Property
 
+        ''' <summary>Drops the records read, the subreports' with them.</summary>
         Public Sub DiscardSavedData()
             mRows = Nothing
+            For Each s As Section In Sections
+                For Each o As Object In s.ReportObjects
+                    If TypeOf o Is SubreportObject Then CType(o, SubreportObject).OpenSubreport().DiscardSavedData()
+                Next
+            Next
         End Sub
 
         ''' <summary>The logon that PrepareReport wrote into the first table when it holds a

@@ -262,7 +262,7 @@ Namespace AxCrystalActiveXReportViewerLib105
             End Try
         End Sub
 
-        ''' <summary>Discards the report's saved data and its subreports', reads the records again
+        ''' <summary>Discards the report's saved data, reads the records again
         ''' and lays every view out anew, keeping each view's page where it still exists. The flag
         ''' is accepted for the viewer's signature and not used.</summary>
         Public Sub RefreshEx(ByVal Flag As Boolean)
@@ -272,7 +272,7 @@ Namespace AxCrystalActiveXReportViewerLib105
             End If
             mBusy = True
             Try
-                Discard(mViews(0).Source)
+                mViews(0).Source.DiscardSavedData()
                 RaiseEvent DownloadStarted(Me, New _ICRViewerEvents_DownloadStartedEvent With {.loadingType = 1})
                 For Each v In mViews
                     Dim pages = Lay(v.Source, v.Group)
@@ -286,15 +286,6 @@ Namespace AxCrystalActiveXReportViewerLib105
             Finally
                 mBusy = False
             End Try
-        End Sub
-
-        Private Shared Sub Discard(ByVal Report As CRAXDRT.Report)
-            Report.DiscardSavedData()
-            For Each s As CRAXDRT.Section In Report.Sections
-                For Each o As Object In s.ReportObjects
-                    If TypeOf o Is CRAXDRT.SubreportObject Then Discard(o.OpenSubreport())
-                Next
-            Next
         End Sub
 
         ''' <summary>Shows the view of Source (or of its Group) when one is open, else lays it out

@@ -199,6 +199,8 @@ Public Class JobTests
         Assert.Equal(CryStatus.enuPrintProgress.eppNoReport, r.Status.Progress)
         reports.Remove(Path.Combine(ReportsFolder, "orders.rpt"))
         Assert.NotSame(r, reports.Item(Path.Combine(ReportsFolder, "orders.rpt")))
+        reports.Destroy()
+        Assert.Null(reports.Item(Path.Combine(ReportsFolder, "orders.rpt")))
         e.Logoff()
         Assert.True(e.CanUnload())
         e.Dispose()
