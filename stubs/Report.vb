@@ -1,7 +1,7 @@
 ' Stand-in for the Crystal Reports run time (CRAXDRT): the report. It reads its records from
 ' PostgreSQL, lays them out in pages, exports them to PDF or Excel files, mails them (a .eml file in
-' an outbox folder stands in for MAPI) and prints them (a file a job in a printer folder stands in
-' for the printer). STANDIN_OUTBOX_DIR and STANDIN_PRINTER_DIR name the two folders.
+' an outbox folder stands in for MAPI) and prints them (a text file for each job in a printer folder
+' stands in for the printer). STANDIN_OUTBOX_DIR and STANDIN_PRINTER_DIR name the two folders.
 Option Compare Text
 Option Strict Off
 Option Explicit On

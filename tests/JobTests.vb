@@ -53,9 +53,12 @@ Public Class JobTests
     Public Sub PrintSendsCopiesAndPageRange()
         Using e As CryEngine = Engine()
             Dim r As CryReport = Open(e)
+            r.DefaultPaperSize = CRAXDRT.CRPaperSize.crPaperA4
             Dim job As String = PrintJob(Sub() Assert.True(r.PrintReport(False, 2, False, 1, 1)))
             Assert.Contains("Copies: 2, collated: False, pages 1 to 1", job)
             Assert.Contains("--- Page 1, copy 2 ---", job)
+            Assert.Contains("Paper size: 9,", job)
+            Assert.Contains("collated: True, pages 1 to ", PrintJob(Sub() r.PrintReport(False, 1, True, 2, 0)))
         End Using
     End Sub
 
@@ -168,6 +171,7 @@ Public Class JobTests
             Dim w As Integer = CInt(40 * tx), h As Integer = CInt(20 * tx)
             Assert.Contains("[picture " & w & "x" & h & " at " & 720 + 4000 + (1440 - w) \ 2 & ",", job)
             Assert.Contains("[picture 1440x720 at 4720,", job)
+            Assert.Contains("Printer: Pictures printer", job)
         End Using
     End Sub
 
