@@ -77,7 +77,6 @@ Namespace CRAXDRT
 
     ''' <summary>The error numbers the engine raises, with the vbObjectError offset.</summary>
     Friend Module Errors
-        Public Const ERR_CANCELED_BY_USER As Integer = vbObjectError + 15109
         Public Const ERR_TABLE_NOT_FOUND As Integer = vbObjectError + 32324
         Public Const ERR_CONNECTION_FAILURE As Integer = vbObjectError + 32338
         Public Const ERR_FAILED_TO_RETRIEVE_DATA As Integer = vbObjectError + 32339
