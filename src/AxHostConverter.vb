@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Turns a System.Drawing.Image into the OLE picture (IPictureDisp) that a report's OLE object
-''' takes, through the protected helper of AxHost.
+''' takes, through the protected helper of AxHost. Where that conversion is not implemented (Mono),
+''' the Image itself is handed on: callers only assign it and read its Width and Height.
 ''' </summary>
 Friend Class AxHostConverter
     Inherits System.Windows.Forms.AxHost
@@ -10,7 +11,11 @@ Friend Class AxHostConverter
     End Sub
 
     Public Shared Function ImageToPictureDisp(ByVal Image As System.Drawing.Image) As Object
-        Return GetIPictureDispFromPicture(Image)
+        Try
+            Return GetIPictureDispFromPicture(Image)
+        Catch ex As NotImplementedException
+            Return Image
+        End Try
     End Function
 
 End Class

@@ -25,12 +25,13 @@ Namespace CRAXDRT
         Friend Class Page
             Public ReadOnly Items As New List(Of PageItem)
 
-            ''' <summary>The page as text, a line for each row of items, pictures as their box.</summary>
+            ''' <summary>The page as text, a line for each row of items, pictures as their box (an
+            ''' "empty" box when no picture was set).</summary>
             Public Function Text() As String
                 Dim sb As New System.Text.StringBuilder
                 For Each line In Items.GroupBy(Function(i) i.Top).OrderBy(Function(g) g.Key)
                     sb.AppendLine(String.Join("  ", From i In line Order By i.Left
-                                                    Select If(i.Text, "[picture " & i.Width & "x" & i.Height & " at " & i.Left & "," & i.Top & "]")))
+                                                    Select If(i.Text, If(i.Picture Is Nothing, "[empty ", "[picture ") & i.Width & "x" & i.Height & " at " & i.Left & "," & i.Top & "]")))
                 Next
                 Return sb.ToString()
             End Function

@@ -163,6 +163,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub OlePathAndSafPicturesReachTheOutput()
+        Using e As CryEngine = Engine()
+            Dim r As CryReport = Open(e, MinAmount:=900)
+            r.OlePath = Path.Combine(ReportsFolder, "..", "logo.png")
+            Dim job As String = PrintJob(Sub() r.PrintReport(False))
+            Assert.Contains("[picture 1440x720 at 720,", job)
+            ' logo.png is 120x60: the 960-twip-wide box takes its aspect ratio.
+            Assert.Contains("[picture 960x480 at 8920,", job)
+            Assert.DoesNotContain("[empty", job)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BlobPictureIsFittedAndCentred()
         Using e As CryEngine = Engine()
             Dim r As CryReport = Open(e, "blob.rpt")
