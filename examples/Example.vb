@@ -10,8 +10,8 @@
 '   --dialog NAME=VALUE   set in ShowParametersDialogEvent; a parameter without one cancels the dialog (repeatable)
 '   --ole PATH | --printer NAME | --paper SIZE | --topn N | --validmail | --forcesave
 '   --close-after SECONDS [--screenshot FILE]   view: close the form by itself (screenshot just before)
-' Verbs: params | print [COPIES [COLLATE [START [STOP [USEDEFAULT]]]]] | pdf FILE | xls FILE
-'   | mail ADDRESS [SUBJECT [MESSAGE [CC [BCC]]]] | save FILE | check FILE | replace FILE [SELECTION]
+' Verbs: params | print [COPIES [COLLATE [START [STOP [USEDEFAULT]]]]] | pdf FILE [TEMPONLY] | xls FILE
+'   | mail ADDRESS [SUBJECT [MESSAGE [CC [BCC [ATTACHMENT]]]]] | save FILE | check FILE | replace FILE [SELECTION]
 '   | status | setup | view [PAGE] | close [keep]
 Module Example
 
@@ -101,9 +101,9 @@ Module Example
                     Next
                 Case "print"
                     r = Rep.PrintReport(False, CInt(Arg(v, 1, 1)), CBool(Arg(v, 2, True)), CInt(Arg(v, 3, 0)), CInt(Arg(v, 4, 0)), CBool(Arg(v, 5, False)))
-                Case "pdf" : r = Rep.SaveAsPDF(v(1), False, False, force)
+                Case "pdf" : r = Rep.SaveAsPDF(v(1), False, CBool(Arg(v, 2, False)), force)
                 Case "xls" : r = Rep.SaveAsXLS(v(1), False, force)
-                Case "mail" : r = Rep.SendReport(v(1), Arg(v, 2, ""), Arg(v, 3, ""), , False, False, Arg(v, 4, ""), Arg(v, 5, ""))
+                Case "mail" : r = Rep.SendReport(v(1), Arg(v, 2, ""), Arg(v, 3, ""), , False, False, Arg(v, 4, ""), Arg(v, 5, ""), Arg(v, 6, ""))
                 Case "save" : r = Rep.SaveReport(v(1))
                 Case "check"
                     Dim original As String = "", saved As String = "", edited As String = ""

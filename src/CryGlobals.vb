@@ -70,7 +70,7 @@ Module CryGlobals
     End Function
 
     Public Sub WriteLog(ByRef Text As String)
-        If me_Log Then Exit Sub
+        If Not me_Log Then Exit Sub
         On Error GoTo ErrorHandler
         Dim ff As Integer
         ff = 12

@@ -207,8 +207,9 @@ Partial Public Class CryReport
         mTableName = TableName
         mSelection = Selection
         mUseCrySelection = False
-        ' DBNull leaves both selections empty. Nothing sets mNoSelection, which no code in this
-        ' class clears, so SetSQLSelection stops filtering for the rest of this object's life.
+        mNoSelection = False
+        ' DBNull leaves both selections empty. Nothing sets mNoSelection, so SetSQLSelection leaves
+        ' the report's selection as it is until the next SetSelection.
         If IsDBNull(Selection) Then
         ElseIf IsNothing(Selection) Then
             mNoSelection = True
@@ -605,13 +606,15 @@ CryPrintReport_Hell:
             mSavedSelection = mReport.RecordSelectionFormula
             ' Only when SAF SQL was spliced, the designed formula and query are restored before
             ' SaveAs, then the marked formula is put back. The file keeps the designed SQL with
-            ' the marked selection that CheckEditedSelection reads.
+            ' the marked selection that CheckEditedSelection reads, and the next run splices the
+            ' SQL again.
             If Not mUseCrySelection Or Not mParsedSpecial = "" Then
                 If mReportSelection <> "*" Then
                     mReport.RecordSelectionFormula = mReportSelection
                 End If
                 mReport.SQLQueryString = mReportQuery
                 mReport.RecordSelectionFormula = mSavedSelection
+                mSQLProcessed = False
             End If
         End If
         mReport.SaveAs(FileName, CRAXDRT.CRReportFileFormat.cr80FileFormat)
@@ -668,6 +671,7 @@ SaveReportErr:
         ReplaceEdited = True
         Exit Function
 ErrCrySetSelection:
+        If Not mTReport Is Nothing Then ReleaseComObject(mTReport)
     End Function
 
     'v12.0.7.31 - improved code 
@@ -1018,13 +1022,14 @@ LogonErr:
             If i > 0 Then
                 ' GROUP BY is cut off before ORDER BY, and each tail keeps the keyword plus the
                 ' two characters before it. Example: length 100 with GROUP BY at 80 moves
-                ' characters 78..100 into GroupBy and leaves 77 in BaseQuery.
+                ' characters 78..100 into GroupBy and leaves 77 in BaseQuery. An ORDER BY that
+                ' follows GROUP BY goes with it and is not cut again.
                 GroupBy = Right(BaseQuery, Len(BaseQuery) - i + 3)
                 BaseQuery = Left(BaseQuery, i - 3)
 
             End If
             '-v9.12.4.4
-            If lUBound > 0 Then
+            If lUBound > 0 And (i = 0 Or lUBound < i) Then
                 OrdBy = Right(BaseQuery, Len(BaseQuery) - lUBound + 3)
                 BaseQuery = Left(BaseQuery, lUBound - 3)
             End If
@@ -1670,6 +1675,7 @@ ErrCrySetTopNGrouping:
                         mReport = Reports.CryEngine.CryApp.OpenReport(mReportName)
                         Reports.CryEngine.PrepareReport(mReport, mOleObj, mOlePictureObject, mBlobPictureObject)
                         SetParamsValues()
+                        mSQLProcessed = False
                         SetSQLSelection()
                         ForceRealod = False
                         Kill(tFName)
@@ -1702,6 +1708,7 @@ NoDataExit:
             mReport = Reports.CryEngine.CryApp.OpenReport(mReportName)
             Reports.CryEngine.PrepareReport(mReport, mOleObj, mOlePictureObject, mBlobPictureObject)
             SetParamsValues()
+            mSQLProcessed = False
             SetSQLSelection()
             ForceRealod = False
             Kill(tFName)
@@ -1725,6 +1732,7 @@ SendReportErr:
             Reports.CryEngine.PrepareReport(mReport, mOleObj, mOlePictureObject, mBlobPictureObject)
 
             SetParamsValues()
+            mSQLProcessed = False
             SetSQLSelection()
             ForceRealod = False
             Kill(tFName)
@@ -1739,9 +1747,9 @@ SendReportErr:
         bSendMailError = True
 
         ' DEBUGMODE stays 1 only when ReadRecords itself raised, since the decrement after it
-        ' never ran.
+        ' never ran. Its error is raised as it came.
         If DEBUGMODE > 0 Then
-            Err.Raise(0, , )
+            Err.Raise(tErrNum, tErrSource, tErrMsg)
 
         End If
         Err.Raise(tErrNum, tErrSource, tErrMsg)
@@ -1955,6 +1963,8 @@ ErrCrSetParamsValues:
             End If
             mReport.DisplayProgressDialog = predisp
         End If
+        ' The caller's file is not kept as the temp file of later calls, which delete it.
+        If TempFileOnly Then mTempFile = ""
         mUnloadRequest = False
         SaveAsPDF = True
 NoDataExit:
@@ -2088,6 +2098,8 @@ SaveAsPDFErr:
             End If
             mReport.DisplayProgressDialog = predisp
         End If
+        ' The caller's file is not kept as the temp file of later calls, which delete it.
+        If TempFileOnly Then mTempFile = ""
         mUnloadRequest = False
         SaveAsXLS = True
 
@@ -2103,7 +2115,7 @@ SaveAsXLSErr:
         End If
         bSaveXLSError = True
         If DEBUGMODE > 0 Then
-            Err.Raise(0, , )
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End If
         Err.Raise(Err.Number, Err.Source, Err.Description & vbCrLf & "TempFile:" & mTempFile & vbCrLf & "FileName:" & FileName)
     End Function

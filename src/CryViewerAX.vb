@@ -435,7 +435,7 @@ Public Class CryViewerAX
 
     ''' <summary>
     ''' Nothing is shown or raised when no report is set or logon fails. Copies is only stored, and
-    ''' the caller's variable is not changed.
+    ''' the caller's variable is not changed. True once the report is handed to the viewer.
     ''' </summary>
     Public Function ShowReport(Optional ByRef Copies As Integer = 1) As Boolean
         On Error GoTo ErrHandler
@@ -461,6 +461,7 @@ Public Class CryViewerAX
             ' zoom.
             bNeedToZoom = True
             CRView.ViewReport()
+            ShowReport = True
         End If
 
         Exit Function

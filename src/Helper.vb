@@ -39,6 +39,8 @@ done:
             Exit For
 
         Next
+        oPrinters.Dispose()
+        oSearcher.Dispose()
 
     End Function
 
@@ -135,9 +137,9 @@ DoneShowPSetupDlg:
         ' DEVNAMES offsets count characters, not bytes, so they are scaled by the system
         ' character size. For example, an offset of 4 with 2-byte characters reads from 8
         ' bytes past p.
-        PDriverName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(CInt(p) + mDevNames.dnDriverOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
-        PDeviceName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(CInt(p) + mDevNames.dnDeviceOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
-        PPortName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(CInt(p) + mDevNames.dnOutputOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
+        PDriverName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(p.ToInt64() + mDevNames.dnDriverOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
+        PDeviceName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(p.ToInt64() + mDevNames.dnDeviceOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
+        PPortName = Runtime.InteropServices.Marshal.PtrToStringAuto(CType(p.ToInt64() + mDevNames.dnOutputOffset * Runtime.InteropServices.Marshal.SystemDefaultCharSize, IntPtr))
         ' GetHdevnames hands back a new global block that the caller must free, so it is
         ' unlocked and then released here.
         Win32.GlobalUnlock(hGlobal)

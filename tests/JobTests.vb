@@ -196,7 +196,7 @@ Public Class JobTests
             f.Controls.Add(v)
             f.Show()
             v.Report = Open(e)
-            v.ShowReport()
+            Assert.True(v.ShowReport())
             Application.DoEvents()
             Assert.Same(v, sender)
             Assert.Equal(1, v.GetCurrentPageNumber())

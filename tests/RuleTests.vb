@@ -30,8 +30,9 @@ Public Class RuleTests
             Assert.Equal(2, RecordsRead(r))
             r = Open(e, CopyOfOrders())
             r.SetSelection("orders", Nothing)
-            r.SetSelection("orders", 3)
             Assert.Equal(24, RecordsRead(r))
+            r.SetSelection("orders", 3)
+            Assert.Equal(1, RecordsRead(r))
         End Using
     End Sub
 
@@ -49,12 +50,46 @@ Public Class RuleTests
             r.SetSelection("orders", "orders.amount > 500")
             Assert.NotNull(r.C_Report)
             Assert.EndsWith("WHERE" & vbCrLf & "    orders.amount > 500" & vbCrLf & "GROUP BY ""orders"".""customer""", r.SQLQueryString)
+
+            r = Open(e, CopyOfOrders(sql.Replace("ORDER BY", "GROUP BY ""orders"".""id"", ""customers"".""id""" & vbLf & "ORDER BY")))
+            r.SetSelection("orders", "orders.amount > 500")
+            Assert.Equal(4, RecordsRead(r))
+            Assert.EndsWith("    orders.amount > 500" & vbCrLf & "GROUP BY ""orders"".""id"", ""customers"".""id""" & vbCrLf & "ORDER BY ""customers"".""name"", ""orders"".""id""", r.SQLQueryString)
         End Using
         Using e As CryEngine = Engine(, CryEngine.CryServerTypes.ecstMSJET)
             Dim r As CryReport = Open(e)
             r.SetSelection("orders", "orders.amount > 500")
             Assert.NotNull(r.C_Report)
             Assert.StartsWith("SELECT `orders`.`id`", r.SQLQueryString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SqlSelectionIsSplicedAgainAfterMailCopyAndSave()
+        Using e As CryEngine = Engine()
+            NewFolder("STANDIN_OUTBOX_DIR")
+            Dim r As CryReport = Open(e)
+            r.ValidMail = True
+            r.SetSelection("orders", "orders.amount > 500")
+            Assert.True(r.SendReport("boss@example.com", Attachment:="orders"))
+            Assert.Equal(4, RecordsRead(r))
+            Assert.True(r.SaveReport(Path.Combine(NewFolder(), "saved.rpt")))
+            Assert.Equal(4, RecordsRead(r))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TempFileOnlyOutputIsNotReusedAsTempFile()
+        Using e As CryEngine = Engine()
+            Dim d As String = NewFolder()
+            Dim r As CryReport = Open(e)
+            r.ValidMail = True
+            Assert.True(r.SaveAsPDF(Path.Combine(d, "mine.pdf").Replace("/", "\"), , True))
+            Assert.True(r.SaveAsPDF(Path.Combine(d, "next.pdf")))
+            Assert.True(File.Exists(Path.Combine(d, "mine.pdf")))
+            Assert.True(r.SaveAsXLS(Path.Combine(d, "mine.xls").Replace("/", "\"), True))
+            Assert.True(r.SaveAsXLS(Path.Combine(d, "next.xls")))
+            Assert.True(File.Exists(Path.Combine(d, "mine.xls")))
         End Using
     End Sub
 
@@ -136,6 +171,10 @@ Public Class RuleTests
             Dim f As String = Path.Combine(NewFolder(), "orders.pdf")
             Assert.Equal(-2147189165, ErrorNumber(Sub() r.SaveAsPDF(f)))
             Assert.True(r.SaveAsPDFError)
+            Assert.Equal(-2147189166, ErrorNumber(Sub() r.SendReport("boss@example.com")))
+            Assert.True(r.SendMailError)
+            Assert.Equal(-2147189166, ErrorNumber(Sub() r.SaveAsXLS(f)))
+            Assert.True(r.SaveAsXLSError)
         End Using
         Using e As CryEngine = Engine(), f As New Form, v As New CryViewerAX
             Dim codes As New List(Of Integer)
