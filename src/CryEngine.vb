@@ -490,9 +490,9 @@ ErrorHandler:
         If lErrNum = ERR_TABLE_NOT_FOUND Then
             Err.Raise(lErrNum, Err.Source, sErrDesc)
         Else
-            ' Any other error is raised as the plain number 666, equal to FatalErrorComponent and
-            ' not FatalError.
-            Err.Raise(666, "CryEngine.SetLocation", "Setting Table Location for " & sLocation)
+            ' Any other error is raised as FatalErrorComponent, without the vbObjectError offset
+            ' that FatalError carries.
+            Err.Raise(FatalErrorComponent, "CryEngine.SetLocation", "Setting Table Location for " & sLocation)
         End If
     End Sub
 

@@ -521,12 +521,13 @@ CryPrintReport_Hell:
         Dim errsource As String = Err.Source
         ' WriteLog clears Err, so the saved number, source and description are raised below.
         CryGlobals.WriteLog("CryReport.PrintReport_Hell")
-        If errnum = -2147220838 Then
-            Err.Raise(-2147220838, errsource, errdesc)
-        ElseIf errnum = -2147189166 Or errnum = -2147189180 Then
-            ' -2147189166 is reported as -2147189165 unless the description contains 0x80004005.
-            If errnum = -2147189166 And Not errdesc Like "*0x80004005*" Then
-                errnum = -2147189165
+        If errnum = FatalError Then
+            Err.Raise(FatalError, errsource, errdesc)
+        ElseIf errnum = ERR_CONNECTION_FAILURE Or errnum = ERR_TABLE_NOT_FOUND Then
+            ' ERR_CONNECTION_FAILURE is reported as ERR_FAILED_TO_RETRIEVE_DATA unless the
+            ' description contains 0x80004005.
+            If errnum = ERR_CONNECTION_FAILURE And Not errdesc Like "*0x80004005*" Then
+                errnum = ERR_FAILED_TO_RETRIEVE_DATA
             End If
 
             Err.Raise(errnum, errsource, errdesc)
@@ -1740,8 +1741,8 @@ SendReportErr:
         End If
 
         ' This error number is raised at once, without setting SendMailError.
-        If tErrNum = -2147220838 Then
-            Err.Raise(-2147220838, tErrSource, tErrMsg)
+        If tErrNum = FatalError Then
+            Err.Raise(FatalError, tErrSource, tErrMsg)
         End If
 
         bSendMailError = True
@@ -1975,18 +1976,18 @@ SaveAsPDFErr:
         If IO.File.Exists(mTempFile) Then
             IO.File.Delete(mTempFile)
         End If
-        If Err.Number = -2147220838 Then
-            Err.Raise(-2147220838, Err.Source, Err.Description)
+        If Err.Number = FatalError Then
+            Err.Raise(FatalError, Err.Source, Err.Description)
         End If
         bSavePDFError = True
         ' Error numbers are remapped only when the failure happened inside ReadRecords.
         If DEBUGMODE > 0 Then
-            If tErrNum = -2147189166 And Not tErrMsg Like "*0x80004005*" Then
-                tErrNum = -2147189165
+            If tErrNum = ERR_CONNECTION_FAILURE And Not tErrMsg Like "*0x80004005*" Then
+                tErrNum = ERR_FAILED_TO_RETRIEVE_DATA
 
             End If
 
-            If tErrNum = -2147189166 Or tErrNum = -2147189180 Then
+            If tErrNum = ERR_CONNECTION_FAILURE Or tErrNum = ERR_TABLE_NOT_FOUND Then
                 Err.Raise(tErrNum, Err.Source, tErrMsg)
             End If
         End If
@@ -2110,8 +2111,8 @@ SaveAsXLSErr:
         If IO.File.Exists(mTempFile) Then
             IO.File.Delete(mTempFile)
         End If
-        If Err.Number = -2147220838 Then
-            Err.Raise(-2147220838, Err.Source, Err.Description)
+        If Err.Number = FatalError Then
+            Err.Raise(FatalError, Err.Source, Err.Description)
         End If
         bSaveXLSError = True
         If DEBUGMODE > 0 Then

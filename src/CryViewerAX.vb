@@ -270,23 +270,23 @@ Public Class CryViewerAX
     Private Sub CRView_OnReportSourceError(ByVal eventSender As System.Object, ByVal eventArgs As AxCrystalActiveXReportViewerLib105._ICRViewerEvents_OnReportSourceErrorEvent) Handles CRView.OnReportSourceError
         ' When this code arrives without 0x80004005 in its message it is renumbered, so the host
         ' sees a separate code and the check below leaves the viewer's default handling on for it.
-        If eventArgs.errorCode = -2147189166 And Not eventArgs.errorMsg Like "*0x80004005*" Then
-            eventArgs.errorCode = -2147189165
+        If eventArgs.errorCode = ERR_CONNECTION_FAILURE And Not eventArgs.errorMsg Like "*0x80004005*" Then
+            eventArgs.errorCode = ERR_FAILED_TO_RETRIEVE_DATA
         End If
 
         ' For these codes the viewer's own error handling is turned off and the host is left to
         ' deal with the error.
-        If eventArgs.errorCode = -2147191159 Or eventArgs.errorCode = -2147206430 _
-        Or eventArgs.errorCode = -2147206427 Or eventArgs.errorCode = -2147189423 _
-        Or eventArgs.errorCode = -2147206395 Or eventArgs.errorCode = -2147189166 Then
+        If eventArgs.errorCode = ERR_NOMOREFILES Or eventArgs.errorCode = ERR_NOTVERSION _
+        Or eventArgs.errorCode = ERR_TSLV_RECORD_NOT_FOUND Or eventArgs.errorCode = ERR_ERROR_STARTING_PRINT_JOB _
+        Or eventArgs.errorCode = ERR_CANCELED_BY_USER Or eventArgs.errorCode = ERR_CONNECTION_FAILURE Then
             eventArgs.useDefault = False
         End If
 
         ' Only the first source error after a subreport drill takes this path, because the flag is
-        ' cleared here. -2147189180 is then reported as -2147189166, the same mapping ShowReport
-        ' uses, and default handling is always turned off.
+        ' cleared here. ERR_TABLE_NOT_FOUND is then reported as ERR_CONNECTION_FAILURE, the same
+        ' mapping ShowReport uses, and default handling is always turned off.
         If mCheckForTableError Then
-            If eventArgs.errorCode = -2147189180 Then eventArgs.errorCode = -2147189166
+            If eventArgs.errorCode = ERR_TABLE_NOT_FOUND Then eventArgs.errorCode = ERR_CONNECTION_FAILURE
             eventArgs.useDefault = False
             mCheckForTableError = False
         End If
@@ -449,12 +449,12 @@ Public Class CryViewerAX
         mCopies = Copies
 
         ' UnloadRequest is checked only after logon and parameters. When it is set, the request is
-        ' cleared and the host receives -2147191159 instead of the report being shown.
+        ' cleared and the host receives ERR_NOMOREFILES instead of the report being shown.
         mReport.SetParameters(False, False)
 
         If mReport.UnloadRequest Then
             mReport.UnloadRequest = False
-            RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", -2147191159, False))
+            RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", ERR_NOMOREFILES, False))
         Else
             CRView.ReportSource = mReport.Report
             ' The flag is set before ViewReport so that the DownloadFinished it causes resets the
@@ -474,12 +474,12 @@ ErrHandler:
         If mReport.UnloadRequest Then
             mReport.UnloadRequest = False
 
-            ' Both table-related codes are reported as -2147189166, the same as the subreport
-            ' mapping in the source error handler. Every other error becomes -2147220727.
-            If i = -2147189166 Or i = -2147189180 Then
-                RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", -2147189166, False))
+            ' Both table-related codes are reported as ERR_CONNECTION_FAILURE, the same as the
+            ' subreport mapping in the source error handler. Every other error becomes ERR_NEEDUNLOAD.
+            If i = ERR_CONNECTION_FAILURE Or i = ERR_TABLE_NOT_FOUND Then
+                RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", ERR_CONNECTION_FAILURE, False))
             Else
-                RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", -2147220727, False))
+                RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", ERR_NEEDUNLOAD, False))
             End If
         End If
 
