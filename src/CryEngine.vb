@@ -54,7 +54,7 @@ Implements IDisposable
     Public Function CryApp_Destroy() As Boolean
 
         If Not (m_Application Is Nothing) Then
-            Dim LRet As Integer = ReleaseComObject(m_Application)
+            ReleaseComObject(m_Application)
             m_Application = Nothing
         End If
 
@@ -189,7 +189,7 @@ ErrorHandler:
             Case "Printer.Port"
                 MyVal = SAFPSetup.PPortName
             Case "PDEVMODE_PTR"
-                MyVal = CType(SAFPSetup.PDEVMODE, Object)
+                MyVal = SAFPSetup.PDEVMODE
             Case "PTPRINTDLG_PTR"
             Case "PrinterSettings"
                 MyVal = SAFPSetup.PSettings
@@ -497,8 +497,7 @@ ErrorHandler:
     End Sub
 
     Private Sub Class_Initialize_Renamed()
-        Dim MyText As String = "+" & vbCrLf & "CryEngine_Initialize"
-        WriteLog(MyText)
+        WriteLog("+" & vbCrLf & "CryEngine_Initialize")
     End Sub
     Public Sub New()
         MyBase.New()
@@ -507,8 +506,7 @@ ErrorHandler:
     Private Sub Class_Terminate_Renamed()
         CryApp_Destroy()
 
-        Dim MyText As String = "CryEngine_Terminate"
-        WriteLog(MyText)
+        WriteLog("CryEngine_Terminate")
     End Sub
 
     ''' <summary>
@@ -526,12 +524,6 @@ ErrorHandler:
         Exit Sub
 
 Logged:
-
-        Dim lErrNum As Integer
-        Dim sErrDesc As String
-
-        lErrNum = Err.Number
-        sErrDesc = Err.Description
 
         ' Any log-off error makes CanUnload return True without asking the application.
         GPFOccured = True

@@ -1301,7 +1301,7 @@ ErrCrySetTopNGrouping:
                 ' Marker lines start with "//", which Crystal formulas treat as comments. The
                 ' formula therefore evaluates as "(" selection ")". SplitSelection later finds
                 ' each part by these exact lines, separated by CRLF.
-                strr = "(//SAFSELECTIONONLY" & vbCrLf & mSAFCrySelection & ")" & vbCrLf & USERSELECTION
+                strr = CSELONLY & vbCrLf & mSAFCrySelection & ")" & vbCrLf & USERSELECTION
 
             Case ESelection.eReportSelection
                 strr = mReportSelection
@@ -1316,7 +1316,7 @@ ErrCrySetTopNGrouping:
                     ' Layout: "(//SAF#1", the designed formula, ")//SAF#2", "//SAFSELECTION", then
                     ' "AND (" plus the SAF formula and ")". Evaluated, this is (designed) AND
                     ' (SAF).
-                    strr = CSAF1 & vbCrLf & mReportSelection & vbCrLf & CSAF2 & vbCrLf & "//SAFSELECTION" & vbCrLf & "AND (" & mSAFCrySelection & ")"
+                    strr = CSAF1 & vbCrLf & mReportSelection & vbCrLf & CSAF2 & vbCrLf & CSEL & vbCrLf & "AND (" & mSAFCrySelection & ")"
                 End If
         End Select
         BuildSelection = strr

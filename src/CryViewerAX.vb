@@ -469,14 +469,14 @@ Public Class CryViewerAX
 ' Errors reach the host only when an unload was requested. Otherwise they are swallowed and the
 ' function just returns.
 ErrHandler:
-        Dim i As Integer = Err.Number
+        Dim lErrNum As Integer = Err.Number
 
         If mReport.UnloadRequest Then
             mReport.UnloadRequest = False
 
             ' Both table-related codes are reported as ERR_CONNECTION_FAILURE, the same as the
             ' subreport mapping in the source error handler. Every other error becomes ERR_NEEDUNLOAD.
-            If i = ERR_CONNECTION_FAILURE Or i = ERR_TABLE_NOT_FOUND Then
+            If lErrNum = ERR_CONNECTION_FAILURE Or lErrNum = ERR_TABLE_NOT_FOUND Then
                 RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", ERR_CONNECTION_FAILURE, False))
             Else
                 RaiseEvent OnReportSourceError(Me, New OnReportSourceErrorEventArgs("", ERR_NEEDUNLOAD, False))
