@@ -280,7 +280,6 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim bVerification As Boolean
         Dim bWait As Boolean, bWait1 As Boolean
         Dim oConnProps As CRAXDRT.ConnectionProperties
         Dim bHasLocalTables As Boolean

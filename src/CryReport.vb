@@ -584,19 +584,11 @@ CryPrintReport_Hell:
     'v13.4.0.3 - new function
     Private Function SaveReportOld(ByRef FileName As String) As Boolean
         On Error Resume Next
-        Dim tStr As String
-        Dim Selection, SavedSel, EditedSel As String
-        Dim pos, i As Integer
-        Dim tSelObj As ESelection
-        Dim tSaf, tRep As String
        
     End Function
     'v13.4.0.3 - new function - save report to file updating the save data related to parameters
     Function SaveReport(ByRef FileName As String) As Boolean
         On Error GoTo SaveReportErr
-        Dim S As String
-        Dim tSelObj As ESelection
-        Dim tSaf, tRep As String
         If mReport Is Nothing Then Exit Function
 
         If UseOldCrystal Then
@@ -678,8 +670,6 @@ ErrCrySetSelection:
     'v12.0.7.31 - improved code 
     Function CheckEditedSelection(ByRef FileName As String, ByRef OriginalSel As String, ByRef SavedSel As String, ByRef EditedSel As String) As Boolean
         'v9.3.9.2
-        Dim mTStr As String
-        Dim tSelObj As ESelection
         Dim tSaf, tRep As String
         If mNoSelection Then
             CheckEditedSelection = True
@@ -718,7 +708,6 @@ ErrCrySetSelection:
     Friend Function Logon(Optional ByVal DiscardData As Boolean = False, Optional ByVal NoParamsDialog As Boolean = False) As Boolean
         'v12.3.46.3
         'v13.0.7.3
-        Dim mCollParams As CRAXDRT.ParameterFieldDefinitions
         On Error GoTo LogonErr
         ' Static guard against nested calls: C_Report and the TopNGroups setter also call Logon. A
         ' nested call returns False without raising. Both exit paths clear the flag.
@@ -1226,7 +1215,6 @@ ErrCrySetTopNGrouping:
         Dim ReportObj As Object
         Dim strName As String
         Dim FName As String
-        Dim tAspect As Single
         Dim tPicture As CRAXDRT.OleObject
 
         On Error Resume Next
@@ -1293,7 +1281,6 @@ ErrCrySetTopNGrouping:
 
     Private Function BuildSelection(ByRef SelectionType As ESelection) As String
         'v9.3.19.12
-        Dim tmp As String
         Dim strr As String = ""
 
         Select Case SelectionType
@@ -1563,8 +1550,6 @@ ErrCrySetTopNGrouping:
         Dim ForceRealod As Boolean
         Dim tFName As String = ""
         Dim dispprev As Boolean
-        Dim wSQL As String
-        Dim i As Integer
         Dim DEBUGMODE As Integer
         On Error GoTo SendReportErr
         If Not Logon() Then
@@ -1858,7 +1843,6 @@ ErrCrSetParamsValues:
     Optional ByRef FirstSave As Boolean = False, _
     Optional ByRef TempFileOnly As Boolean = False, _
     Optional ByRef ForceSave As Boolean = False) As Boolean
-        Dim mOldReportDefinition As CRAXDRT.Report
 
         Dim tErrNum As Integer
         Dim tErrMsg As String
@@ -1999,10 +1983,7 @@ SaveAsPDFErr:
     Function SaveAsXLS(ByRef FileName As String, Optional ByRef TempFileOnly As Boolean = False, Optional ByRef ForceSave As Boolean = False) As Boolean
         'v15.0.4.3
         Dim tPath As String
-        Dim mOldReportDefinition As CRAXDRT.Report
 
-        Dim tErrNum As Integer
-        Dim tErrMsg As String
         Dim DEBUGMODE As Integer
         On Error GoTo SaveAsXLSErr
 

@@ -354,10 +354,6 @@ Public Class CryViewerAX
 
 
     Private Sub CryViewer_KeyDown(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
-        Dim KeyCode As Integer = eventArgs.KeyCode
-        ' Dividing by &H10000 moves the modifier bits down to 1 for Shift, 2 for Ctrl and 4 for
-        ' Alt. For example, Ctrl+Shift+P gives 3.
-        Dim Shift As Integer = eventArgs.KeyData \ &H10000
     End Sub
 
 
