@@ -72,8 +72,6 @@ Module CryGlobals
     Public Sub WriteLog(ByRef Text As String)
         If Not me_Log Then Exit Sub
         On Error GoTo ErrorHandler
-        Dim ff As Integer
-        ff = 12
 ErrorHandler:
     End Sub
 

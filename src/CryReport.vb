@@ -284,7 +284,7 @@ ErrCrySetParams:
 
     Function CheckOLEDB() As Boolean
         'v12.3.51.44
-        On Error GoTo ErrCryPrintReport
+        On Error GoTo ErrCryCheckOLEDB
 
         If mBadDLL Then Exit Function
         If mReport Is Nothing Then
@@ -305,7 +305,7 @@ ErrCrySetParams:
         CheckOLEDB = True
         Exit Function
 
-ErrCryPrintReport:
+ErrCryCheckOLEDB:
         Err.Raise(Err.Number, , Err.Description)
     End Function
 
@@ -618,7 +618,7 @@ SaveReportErr:
 
     Function ReplaceEdited(ByRef FileName As String, Optional ByRef Selection As String = Nothing) As Boolean
         'v12.0.7.31
-        On Error GoTo ErrCrySetSelection
+        On Error GoTo ErrCryReplaceEdited
 
         If UseOldCrystal Then Exit Function
 
@@ -663,7 +663,7 @@ SaveReportErr:
 
         ReplaceEdited = True
         Exit Function
-ErrCrySetSelection:
+ErrCryReplaceEdited:
         If Not mTReport Is Nothing Then ReleaseComObject(mTReport)
     End Function
 
@@ -1775,7 +1775,7 @@ SendReportErr:
         On Error GoTo ErrCryGetParamsValues
         If mBadDLL Then Exit Function
 
-        Dim prompts As New Dictionary(Of String, Object)((StringComparer.OrdinalIgnoreCase))
+        Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
 
         pCol = mReport.ParameterFields
@@ -1783,11 +1783,11 @@ SendReportErr:
             ' Only parameters with a current value are kept, and only their first value. Other
             ' values of a multi-value parameter are lost across the discard.
             If pDef.IsCurrentValueSet Then
-                prompts.Add(pDef.ParameterFieldName, pDef.GetNthCurrentValue(1))
+                values.Add(pDef.ParameterFieldName, pDef.GetNthCurrentValue(1))
             End If
         Next
 
-        Return prompts
+        Return values
 
 ErrCryGetParamsValues:
     End Function
