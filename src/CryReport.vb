@@ -1732,12 +1732,6 @@ SendReportErr:
 
         bSendMailError = True
 
-        ' DEBUGMODE stays 1 only when ReadRecords itself raised, since the decrement after it
-        ' never ran. Its error is raised as it came.
-        If DEBUGMODE > 0 Then
-            Err.Raise(tErrNum, tErrSource, tErrMsg)
-
-        End If
         Err.Raise(tErrNum, tErrSource, tErrMsg)
 
     End Function
